@@ -442,6 +442,7 @@ Public Class Form1
                 End If
 
             Next
+            _Sesja.Save()
 
         Catch ex As Exception
             dodajopis("#CBłąd dodawania towarów! - " & ex.Message)

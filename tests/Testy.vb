@@ -111,13 +111,13 @@ Public Class Testy
         Try
             Dim _Form = Nowy_Form1()
             Assert.Equal(689, _Form.Width)
-            CType(_Form.Controls.Find("CheckBox_Automatycznie_KompresujZdjecia", True)(0), CheckBox).Checked = False
+            CType(_Form.Controls.Find("CheckBox_Automatycznie_KompresujZdjecia", True)(0), CheckBox).Checked = True
             CType(_Form.Controls.Find("NumericUpDown_WielkoscwBajtach", True)(0), NumericUpDown).Value = 123456
             CType(_Form.Controls.Find("NumericUpDown_Postep_Kompresji", True)(0), NumericUpDown).Value = 7
             _Form.Close()
-            Assert.Equal("NIE", JK_Rejestry.Rejestr_Odczytaj("Automatycznie zmniejszaj"))
+            Assert.Equal("TAK", JK_Rejestry.Rejestr_Odczytaj("Automatycznie zmniejszaj"))
             _Form = Nowy_Form1()
-            Assert.False(CType(_Form.Controls.Find("CheckBox_Automatycznie_KompresujZdjecia", True)(0), CheckBox).Checked)
+            Assert.True(CType(_Form.Controls.Find("CheckBox_Automatycznie_KompresujZdjecia", True)(0), CheckBox).Checked)
             Assert.Equal(123456D, CType(_Form.Controls.Find("NumericUpDown_WielkoscwBajtach", True)(0), NumericUpDown).Value)
             Assert.Equal(7D, CType(_Form.Controls.Find("NumericUpDown_Postep_Kompresji", True)(0), NumericUpDown).Value)
             _Form.Close()
