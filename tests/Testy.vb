@@ -97,6 +97,7 @@ Public Class Testy
             _Form.Button_Wczytaj.PerformClick()
             Importuj(_Form, "KMP_")
             Assert.InRange(New IO.FileInfo(Folder_Foto & "/_donica.png").Length, 1, 5000)
+            Assert.InRange(CType(Tabela_Select("DAB_Wartosc", "CDN.DaneBinarne JOIN CDN.TwrAtrybuty ON TwA_DABID = DAB_DABID JOIN CDN.Towary ON Twr_TwrId = TwA_TwrId", "Twr_Kod = 'KMP_103'", "", False).Rows(0)(0), Byte()).Length, 1, 5000)
             Assert.False(IO.File.Exists(Folder_Foto & "/_kosiarka.jpg"))
         Finally
             _Licencja_WersjaNr = 0
