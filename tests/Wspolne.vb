@@ -5,7 +5,7 @@ Imports JK_Opt_Importer5
 Module Wspolne
     Public ReadOnly Folder_Repo As String = IO.Path.GetFullPath(AppDomain.CurrentDomain.BaseDirectory & "/../../../../")
     Public ReadOnly Folder_Feed As String = Environment.GetEnvironmentVariable("JK_FEED")
-    Public ReadOnly Folder_Foto As String = IO.Path.Combine(IO.Path.GetTempPath, "jk_foto")
+    Public ReadOnly Folder_Foto As String = IO.Path.Combine(Environment.GetEnvironmentVariable("HOME"), "foto")
 
     Public Function Nowy_Form1() As Form1
         IO.Directory.CreateDirectory(Folder_Foto)
