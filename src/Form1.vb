@@ -190,10 +190,10 @@ Public Class Form1
 
                             Dim _rozszerzenie As String = Mid(_nazwa_foto, InStrRev(_nazwa_foto, ".")).ToUpper
 
-                            ' A file is compressed only if it is larger than the target plus one
-                            ' step. For example, 190000 × 1.05 = 199500, so a 199000-byte JPG is
-                            ' stored unchanged.
-                            If _Wielkosc_Oryginalna > CInt(Me.NumericUpDown_WielkoscwBajtach.Value * (1 + (Me.NumericUpDown_Postep_Kompresji.Value / 100))) And _
+                            ' A file is compressed only if automatic compression is checked and it
+                            ' is larger than the target plus one step. For example, 190000 × 1.05 =
+                            ' 199500, so a 199000-byte JPG is stored unchanged.
+                            If Me.CheckBox_Automatycznie_KompresujZdjecia.Checked And _Wielkosc_Oryginalna > CInt(Me.NumericUpDown_WielkoscwBajtach.Value * (1 + (Me.NumericUpDown_Postep_Kompresji.Value / 100))) And _
                                 (_rozszerzenie = ".JPG" Or _rozszerzenie = ".PNG" Or _rozszerzenie = ".BMP") Then
 
                                 JK_Kompresuj_Zdjecie(_sciezka_do_foto, _nazwa_foto, _Wielkosc_Oryginalna, Me.NumericUpDown_WielkoscwBajtach.Value, Me.NumericUpDown_Postep_Kompresji.Value)
@@ -269,8 +269,9 @@ Public Class Form1
             My.Application.DoEvents()
 
             dodajopis("Wczytuję plik XML...")
-            ' Load replaces the previous document. The import button becomes enabled only after a
-            ' successful load.
+            ' A new document replaces the previous one, which cannot be loaded twice. The import
+            ' button becomes enabled only after a successful load.
+            _Dokument_XML = New XmlDataDocument
             _Dokument_XML.Load("ftp://shop.example/web_serwis_xml/products.xml")
             Me.Button_Zapisz.Enabled = True
             dodajopis("Plik XML wczytany poprawnie.")
@@ -301,9 +302,9 @@ Public Class Form1
             _Sesja = Login.CreateSession()
 
             ' Only a root element named "products" and its "product" children are processed.
-            For Each node As XmlElement In _Dokument_XML.ChildNodes
+            For Each node As XmlNode In _Dokument_XML.ChildNodes
                 If node.Name = "products" Then
-                    For Each node1 As XmlElement In node.ChildNodes
+                    For Each node1 As XmlNode In node.ChildNodes
                         If node1.Name = "product" Then
 
                             _aktualny_produkt += 1
@@ -313,7 +314,7 @@ Public Class Form1
                                 Exit For
                             End If
 
-                            For Each node2 As XmlElement In node1.ChildNodes
+                            For Each node2 As XmlNode In node1.ChildNodes
 
                                 Select Case node2.Name
 
@@ -357,10 +358,11 @@ Public Class Form1
                                         Try
                                             ' The price goes into price number 5. The "." is
                                             ' turned into "," before assignment, and any failure
-                                            ' is silently ignored.
+                                            ' is logged.
                                             Dim _Cena = CType(_Towar.Ceny.Item("TwC_TwCNumer=5"), CDNTwrb1.Cena)
                                             _Cena.Wartosc = node2.InnerText.ToString.Replace(".", ",")
                                         Catch ex As Exception
+                                            dodajopis("#CBłąd dodawania ceny dla towaru: " & _Towar.Kod & " - " & _Towar.Nazwa & " - " & ex.Message)
                                         End Try
 
                                     Case "weight"
@@ -374,7 +376,7 @@ Public Class Form1
 
                                             Try
                                                 _Grupa = dodaj_grupy(node2.InnerText, Mid(node2.InnerText, InStrRev(node2.InnerText, "\") + 1).Trim)
-                                                If _Towar.TwGGIDNumer <> _Grupa Then
+                                                If _Grupa > 0 And _Towar.TwGGIDNumer <> _Grupa Then
                                                     _Towar.TwGGIDNumer = _Grupa
                                                 End If
                                             Catch ex As Exception

@@ -41,8 +41,10 @@ Public Class Testy
         Assert.DoesNotContain("#C", _Log.Text)
         _Log.Select(_Log.Text.IndexOf("Błąd wczytywania pliku XML!"), 5)
         Assert.Equal(Color.Red.ToArgb, _Log.SelectionColor.ToArgb)
-        _Form.Button_Wczytaj.PerformClick()
-        Assert.True(_Form.Button_Zapisz.Enabled)
+        For i = 1 To 2
+            _Form.Button_Wczytaj.PerformClick()
+            Assert.True(_Form.Button_Zapisz.Enabled)
+        Next
         _Form.Close()
     End Sub
 
@@ -89,16 +91,20 @@ Public Class Testy
     End Sub
 
     <Fact>
-    Public Sub Kompresja_zdjecia_wiekszego_niz_cel_i_krok()
+    Public Sub Kompresja_zdjecia_wiekszego_niz_cel_i_krok_tylko_gdy_wlaczona()
         Dim _Form = Nowy_Form1()
+        Dim Zdjecie = Function(_Kod As String) CType(Tabela_Select("DAB_Wartosc", "CDN.DaneBinarne JOIN CDN.TwrAtrybuty ON TwA_DABID = DAB_DABID JOIN CDN.Towary ON Twr_TwrId = TwA_TwrId", "Twr_Kod = '" & _Kod & "'", "", False).Rows(0)(0), Byte()).Length
         _Licencja_WersjaNr = 1
         Try
             CType(_Form.Controls.Find("NumericUpDown_WielkoscwBajtach", True)(0), NumericUpDown).Value = 5000
             _Form.Button_Wczytaj.PerformClick()
             Importuj(_Form, "KMP_")
             Assert.InRange(New IO.FileInfo(Folder_Foto & "/_donica.png").Length, 1, 5000)
-            Assert.InRange(CType(Tabela_Select("DAB_Wartosc", "CDN.DaneBinarne JOIN CDN.TwrAtrybuty ON TwA_DABID = DAB_DABID JOIN CDN.Towary ON Twr_TwrId = TwA_TwrId", "Twr_Kod = 'KMP_103'", "", False).Rows(0)(0), Byte()).Length, 1, 5000)
+            Assert.InRange(Zdjecie("KMP_103"), 1, 5000)
             Assert.False(IO.File.Exists(Folder_Foto & "/_kosiarka.jpg"))
+            CType(_Form.Controls.Find("CheckBox_Automatycznie_KompresujZdjecia", True)(0), CheckBox).Checked = False
+            Importuj(_Form, "KMN_")
+            Assert.Equal(13103, Zdjecie("KMN_103"))
         Finally
             _Licencja_WersjaNr = 0
             _Form.Close()
