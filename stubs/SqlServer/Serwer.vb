@@ -151,7 +151,7 @@ Class Klient
         Dim w As New BinaryWriter(New MemoryStream)
         Try
             SyncLock _Blokada
-                Dim m = Regex.Match(_Sql, "EXEC\s+@\w+\s*=\s*\[?CDN\]?\.\[?(TwrGrup[ay]Add)\]?([^\r\n]*)", RegexOptions.IgnoreCase)
+                Dim m = Regex.Match(_Sql, "EXEC\s+@\w+\s*=\s*\[?CDN\]?\.\[?(TwrGrupyAdd)\]?([^\r\n]*)", RegexOptions.IgnoreCase)
                 If m.Success Then
                     Procedura(w, m)
                 Else
@@ -188,9 +188,9 @@ Class Klient
     ' One RPC parameter: TYPE_INFO, then the value.
     Function Wartosc(r As BinaryReader) As Object
         Dim t = r.ReadByte()
-        If t = &HE7 Or t = &HA5 Then ' nvarchar, varbinary (0xFFFF = max, sent as PLP chunks)
+        If t = &HE7 Then ' nvarchar (0xFFFF = max, sent as PLP chunks)
             Dim _Max = r.ReadUInt16()
-            If t = &HE7 Then r.ReadBytes(5)
+            r.ReadBytes(5)
             Dim b As Byte()
             If _Max = &HFFFF Then
                 If r.ReadInt64() = -1 Then Return DBNull.Value
@@ -206,7 +206,6 @@ Class Klient
                 If n = &HFFFF Then Return DBNull.Value
                 b = r.ReadBytes(n)
             End If
-            If t = &HA5 Then Return b
             Return Encoding.Unicode.GetString(b)
         ElseIf t = &H22 Then ' image
             r.ReadInt32()
@@ -216,28 +215,20 @@ Class Klient
         End If
         r.ReadByte()
         Dim _Skala As Byte = 0
-        If t = &H6A Or t = &H6C Then r.ReadByte() : _Skala = r.ReadByte()
+        If t = &H6C Then r.ReadByte() : _Skala = r.ReadByte()
         Dim _Dl = r.ReadByte()
         If _Dl = 0 Then Return DBNull.Value
         Dim _b = r.ReadBytes(_Dl)
-        Select Case t
-            Case &H26 ' INTN
-                Select Case _Dl
-                    Case 1 : Return CInt(_b(0))
-                    Case 2 : Return BitConverter.ToInt16(_b, 0)
-                    Case 4 : Return BitConverter.ToInt32(_b, 0)
-                End Select
-                Return BitConverter.ToInt64(_b, 0)
-            Case &H6D ' FLTN
-                If _Dl = 4 Then Return CDbl(BitConverter.ToSingle(_b, 0))
-                Return BitConverter.ToDouble(_b, 0)
-            Case &H6A, &H6C ' decimal, numeric: sign byte, then the magnitude
-                ReDim Preserve _b(16)
-                Return CDbl(New Decimal(BitConverter.ToInt32(_b, 1), BitConverter.ToInt32(_b, 5), BitConverter.ToInt32(_b, 9), _b(0) = 0, _Skala))
-            Case &H6F ' datetime: days since 1900, then 1/300 s
-                Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(_b, 0)).AddMilliseconds(BitConverter.ToUInt32(_b, 4) * 10.0 / 3)
+        If t = &H6C Then ' numeric (a Decimal): sign byte, then the magnitude
+            ReDim Preserve _b(16)
+            Return CDbl(New Decimal(BitConverter.ToInt32(_b, 1), BitConverter.ToInt32(_b, 5), BitConverter.ToInt32(_b, 9), _b(0) = 0, _Skala))
+        End If
+        Select Case _Dl ' INTN
+            Case 1 : Return CInt(_b(0))
+            Case 2 : Return BitConverter.ToInt16(_b, 0)
+            Case 4 : Return BitConverter.ToInt32(_b, 0)
         End Select
-        Return CInt(_b(0)) ' bit
+        Return BitConverter.ToInt64(_b, 0)
     End Function
 
     ' The kind of a value: 0 null, 1 integer, 2 float, 3 bytes, 4 text.
@@ -302,35 +293,30 @@ Class Klient
         Return b.ToString()
     End Function
 
-    ' The batch "DECLARE .. EXEC @r = [CDN].[TwrGrupyAdd] / [TwrGrupaAdd] .. SELECT @GidNumer .. SELECT 'Return Value'":
-    ' answers the group id, then Return Value 0.
+    ' The batch "DECLARE .. EXEC @r = [CDN].[TwrGrupyAdd] .. SELECT @GidNumer .. SELECT 'Return Value'": creates each
+    ' level of @sciezka that is missing and answers the deepest group's id, then Return Value 0.
     Sub Procedura(w As BinaryWriter, m As Match)
         Dim a As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         For Each x As Match In Regex.Matches(m.Groups(2).Value, "@(\w+)\s*=\s*(?:N?'((?:[^']|'')*)'|(-?\d+))")
             a(x.Groups(1).Value) = x.Groups(2).Value.Replace("''", "'") & x.Groups(3).Value
         Next
         Dim _Id As Long = 0
-        If m.Groups(1).Value.ToLower() = "twrgrupyadd" Then
-            For Each _Seg In a("sciezka").Split("\"c)
-                If _Seg.Trim() <> "" Then _Id = Grupa(_Id, _Seg.Trim(), _Seg.Trim(), "TwG_Nazwa")
-            Next
-        Else
-            _Id = Grupa(CLng(a("ojciec")), a("kod"), a("nazwa"), "TwG_Kod")
-        End If
+        For Each _Seg In a("sciezka").Split("\"c)
+            If _Seg.Trim() <> "" Then _Id = Grupa(_Id, _Seg.Trim())
+        Next
         Zestaw(w, {"@GidNumer"}, New List(Of Object()) From {New Object() {_Id}})
         Zestaw(w, {"Return Value"}, New List(Of Object()) From {New Object() {0L}})
         Done(w, 0, 0)
     End Sub
 
-    ' Finds the group under parent o whose column pole equals kod, else creates it; returns its id.
-    Function Grupa(o As Long, kod As String, nazwa As String, pole As String) As Long
-        Using c = Polecenie("SELECT TwG_GIDNumer FROM CDN.TwrGrupy WHERE TwG_GrONumer = @o AND " & pole & " = @k")
+    ' Finds the group under parent o with this name, else creates it (its code is the name too); returns its id.
+    Function Grupa(o As Long, nazwa As String) As Long
+        Using c = Polecenie("SELECT TwG_GIDNumer FROM CDN.TwrGrupy WHERE TwG_GrONumer = @o AND TwG_Nazwa = @n")
             c.Parameters.AddWithValue("@o", o)
-            c.Parameters.AddWithValue("@k", kod)
             c.Parameters.AddWithValue("@n", nazwa)
             Dim r = c.ExecuteScalar()
             If r IsNot Nothing AndAlso Not IsDBNull(r) Then Return CLng(r)
-            c.CommandText = "INSERT INTO CDN.TwrGrupy(TwG_GrONumer, TwG_Kod, TwG_Nazwa) VALUES(@o, @k, @n); SELECT last_insert_rowid()"
+            c.CommandText = "INSERT INTO CDN.TwrGrupy(TwG_GrONumer, TwG_Kod, TwG_Nazwa) VALUES(@o, @n, @n); SELECT last_insert_rowid()"
             Return CLng(c.ExecuteScalar())
         End Using
     End Function
