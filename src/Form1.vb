@@ -97,28 +97,28 @@ Public Class Form1
 
         strArr = _Sciezka.Split("\")
 
-        Dim _Rozkazodbiorca As String = ""
-        Dim _Rozkazodbiorca_Akronim As String
+        Dim _Sciezka_Grupy As String = ""
+        Dim _Polecenie_SQL As String
         For Each str As String In strArr
             str = str.Trim
-            _Rozkazodbiorca = _Rozkazodbiorca & "\ " & str
+            _Sciezka_Grupy = _Sciezka_Grupy & "\ " & str
             ' This skips only an accumulated path that is empty or just "\", which happens for a
             ' blank first segment.
-            If _Rozkazodbiorca.Trim <> "" And _Rozkazodbiorca.Trim <> "\" Then
+            If _Sciezka_Grupy.Trim <> "" And _Sciezka_Grupy.Trim <> "\" Then
 
-                _Rozkazodbiorca_Akronim = ""
-                _Rozkazodbiorca_Akronim = _Rozkazodbiorca_Akronim & _
+                _Polecenie_SQL = ""
+                _Polecenie_SQL = _Polecenie_SQL & _
                             "DECLARE" & vbTab & "@return_value int," & vbTab & "@GidNumer int " & vbNewLine
-                _Rozkazodbiorca_Akronim = _Rozkazodbiorca_Akronim & _
+                _Polecenie_SQL = _Polecenie_SQL & _
                     "EXEC @return_value = [CDN].[TwrGrupyAdd] " & _
-                    "@sciezka = N'" & _Rozkazodbiorca.Replace("'", "''") & "', @nazwa = N'" & str.Replace("'", "''") & "' , " & _
+                    "@sciezka = N'" & _Sciezka_Grupy.Replace("'", "''") & "', @nazwa = N'" & str.Replace("'", "''") & "' , " & _
                     "@GidNumer = @GidNumer OUTPUT " & vbNewLine
-                _Rozkazodbiorca_Akronim = _Rozkazodbiorca_Akronim & _
+                _Polecenie_SQL = _Polecenie_SQL & _
                     "SELECT @GidNumer as N'@GidNumer' " & vbNewLine
-                _Rozkazodbiorca_Akronim = _Rozkazodbiorca_Akronim & _
+                _Polecenie_SQL = _Polecenie_SQL & _
                             "SELECT" & vbTab & "'Return Value' = @return_value"
 
-                _Ojciec = JK_Bibliotekax_3_5.Tabela_WykonajPolecenie_Scalar(_Rozkazodbiorca_Akronim, False)
+                _Ojciec = JK_Bibliotekax_3_5.Tabela_WykonajPolecenie_Scalar(_Polecenie_SQL, False)
 
             End If
         Next
@@ -132,19 +132,19 @@ Public Class Form1
     ''' </summary>
     Private Function dodaj_grupe(ByVal _Kod As String, ByVal _Nazwa As String, ByVal _Ojciec As Integer) As Integer
 
-        Dim _Rozkazodbiorca_Akronim As String = ""
-        _Rozkazodbiorca_Akronim = _Rozkazodbiorca_Akronim & _
+        Dim _Polecenie_SQL As String = ""
+        _Polecenie_SQL = _Polecenie_SQL & _
                             "DECLARE" & vbTab & "@return_value int," & vbTab & "@GidNumer int " & vbNewLine
-        _Rozkazodbiorca_Akronim = _Rozkazodbiorca_Akronim & _
+        _Polecenie_SQL = _Polecenie_SQL & _
             "EXEC @return_value = [CDN].[TwrGrupaAdd] " & _
             "@kod = N'" & _Kod.Replace("'", "''") & "', @nazwa = N'" & _Nazwa.Replace("'", "''") & "', @ojciec = " & _Ojciec & ", " & _
             "@GidNumer = @GidNumer OUTPUT " & vbNewLine
-        _Rozkazodbiorca_Akronim = _Rozkazodbiorca_Akronim & _
+        _Polecenie_SQL = _Polecenie_SQL & _
             "SELECT @GidNumer as N'@GidNumer' " & vbNewLine
-        _Rozkazodbiorca_Akronim = _Rozkazodbiorca_Akronim & _
+        _Polecenie_SQL = _Polecenie_SQL & _
                     "SELECT 'Return Value' = @return_value "
 
-        Return JK_Bibliotekax_3_5.Tabela_WykonajPolecenie_Scalar(_Rozkazodbiorca_Akronim, False)
+        Return JK_Bibliotekax_3_5.Tabela_WykonajPolecenie_Scalar(_Polecenie_SQL, False)
 
     End Function
 
