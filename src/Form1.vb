@@ -462,7 +462,7 @@ Public Class Form1
     Private _load As Boolean = True
     Private _sciezka_do_foto As String = ""
 
-    Private Sub CheckBox2_CheckedChanged(sender As Object, e As EventArgs) Handles CheckBox_Automatycznie_KompresujZdjecia.CheckedChanged
+    Private Sub CheckBox_Automatycznie_KompresujZdjecia_CheckedChanged(sender As Object, e As EventArgs) Handles CheckBox_Automatycznie_KompresujZdjecia.CheckedChanged
 
         If _load = False Then
             JK_Bibliotekax_3_5.JK_Rejestry.Rejestr_Zapisz("Automatycznie zmniejszaj", IIf(CheckBox_Automatycznie_KompresujZdjecia.Checked = True, "TAK", "NIE"))
@@ -470,7 +470,7 @@ Public Class Form1
 
     End Sub
 
-    Private Sub NumericUpDown1_ValueChanged(sender As Object, e As EventArgs) Handles NumericUpDown_WielkoscwBajtach.ValueChanged
+    Private Sub NumericUpDown_WielkoscwBajtach_ValueChanged(sender As Object, e As EventArgs) Handles NumericUpDown_WielkoscwBajtach.ValueChanged
 
         If _load = False Then
             JK_Bibliotekax_3_5.JK_Rejestry.Rejestr_Zapisz("Zmniejszaj do rozmiaru", Me.NumericUpDown_WielkoscwBajtach.Value)
@@ -478,7 +478,7 @@ Public Class Form1
 
     End Sub
 
-    Private Sub NumericUpDown2_ValueChanged(sender As Object, e As EventArgs) Handles NumericUpDown_Postep_Kompresji.ValueChanged
+    Private Sub NumericUpDown_Postep_Kompresji_ValueChanged(sender As Object, e As EventArgs) Handles NumericUpDown_Postep_Kompresji.ValueChanged
 
         If _load = False Then
             JK_Bibliotekax_3_5.JK_Rejestry.Rejestr_Zapisz("Zmniejszaj o procent", Me.NumericUpDown_Postep_Kompresji.Value)
