@@ -52,7 +52,7 @@ Public Class Form1
             If JK_Bibliotekax_3_5.JK_Rejestry.Rejestr_Czy_jest("Automatycznie zmniejszaj") = True Then
 
                 ' Any stored value other than "TAK" (case-insensitive) unchecks the box.
-                Me.CheckBox_Automatycznie_KompresujZdjecia.Checked = IIf(JK_Bibliotekax_3_5.JK_Rejestry.Rejestr_Odczytaj("Automatycznie zmniejszaj").ToString.ToUpper = "TAK", True, False)
+                Me.CheckBox_Automatycznie_KompresujZdjecia.Checked = JK_Bibliotekax_3_5.JK_Rejestry.Rejestr_Odczytaj("Automatycznie zmniejszaj").ToUpper = "TAK"
 
             Else
                 Me.CheckBox_Automatycznie_KompresujZdjecia.Checked = False
@@ -78,7 +78,7 @@ Public Class Form1
         End If
 
         Me.Refresh()
-        _sciezka_do_foto = JK_Bibliotekax_3_5.JK_LastChar(JK_Bibliotekax_3_5.JK_Rejestry.Rejestr_Odczytaj("Gdzie zapisać foto").ToString, "\")
+        _sciezka_do_foto = JK_Bibliotekax_3_5.JK_LastChar(JK_Bibliotekax_3_5.JK_Rejestry.Rejestr_Odczytaj("Gdzie zapisać foto"), "\")
         ' The registry-writing handlers ignore changes until this flag clears, so loading the
         ' stored values does not write them straight back.
         _load = False
@@ -157,7 +157,7 @@ Public Class Form1
         Dim _Kod_Atrybutu As String = JK_Bibliotekax_3_5.JK_Rejestry.Rejestr_Odczytaj("Kod atrybutu foto")
         Dim _Atrybut As New CDNTwrb1.TwrAtrybut
         Try
-            Dim _DefAtr_rodzaj As Object = _Towar.Session.CreateObject("CDN.DefAtrybuty", "DeA_Typ=1 and DeA_Kod='" & _Kod_Atrybutu.ToString.Trim.ToUpper.Replace("'", "''") & "'")
+            Dim _DefAtr_rodzaj As Object = _Towar.Session.CreateObject("CDN.DefAtrybuty", "DeA_Typ=1 and DeA_Kod='" & _Kod_Atrybutu.Trim.ToUpper.Replace("'", "''") & "'")
 
             ' Only a definition with Format 5 gets an attribute. Any other format adds nothing.
             If _DefAtr_rodzaj.Format = 5 Then
@@ -360,13 +360,13 @@ Public Class Form1
                                             ' turned into "," before assignment, and any failure
                                             ' is logged.
                                             Dim _Cena = CType(_Towar.Ceny.Item("TwC_TwCNumer=5"), CDNTwrb1.Cena)
-                                            _Cena.Wartosc = node2.InnerText.ToString.Replace(".", ",")
+                                            _Cena.Wartosc = node2.InnerText.Replace(".", ",")
                                         Catch ex As Exception
                                             dodajopis("#CBłąd dodawania ceny dla towaru: " & _Towar.Kod & " - " & _Towar.Nazwa & " - " & ex.Message)
                                         End Try
 
                                     Case "weight"
-                                        _Towar.WagaKG = node2.InnerText.ToString.Replace(".", ",")
+                                        _Towar.WagaKG = node2.InnerText.Replace(".", ",")
 
                                     Case "category"
                                         ' A category is applied only to items that have no group
@@ -395,7 +395,7 @@ Public Class Form1
                                             dodajopis("#PBrak kontrahenta - dostawcy: " & node2.InnerText & " dla towaru: " & _Towar.Kod & " - " & _Towar.Nazwa)
                                         End Try
                                     Case "Images"
-                                        For Each node3 As Object In node2.ChildNodes
+                                        For Each node3 As XmlNode In node2.ChildNodes
 
 
                                             ' When CheckBox1 is checked, photos are added only to
