@@ -84,7 +84,7 @@ Public Class Testy
         Assert.Equal(4, Licz(sql))
         Importuj(_Form, "FOT_")
         Assert.Equal(4, Licz(sql))
-        CType(_Form.Controls("CheckBox1"), CheckBox).Checked = False
+        _Form.CheckBox1.Checked = False
         Importuj(_Form, "FOT_")
         Assert.Equal(8, Licz(sql))
         _Form.Close()
@@ -96,13 +96,13 @@ Public Class Testy
         Dim Zdjecie = Function(_Kod As String) CType(Tabela_Select("DAB_Wartosc", "CDN.DaneBinarne JOIN CDN.TwrAtrybuty ON TwA_DABID = DAB_DABID JOIN CDN.Towary ON Twr_TwrId = TwA_TwrId", "Twr_Kod = '" & _Kod & "'", "", False).Rows(0)(0), Byte()).Length
         _Licencja_WersjaNr = 1
         Try
-            CType(_Form.Controls.Find("NumericUpDown_WielkoscwBajtach", True)(0), NumericUpDown).Value = 5000
+            _Form.NumericUpDown_WielkoscwBajtach.Value = 5000
             _Form.Button_Wczytaj.PerformClick()
             Importuj(_Form, "KMP_")
             Assert.InRange(New IO.FileInfo(Folder_Foto & "/_donica.png").Length, 1, 5000)
             Assert.InRange(Zdjecie("KMP_103"), 1, 5000)
             Assert.False(IO.File.Exists(Folder_Foto & "/_kosiarka.jpg"))
-            CType(_Form.Controls.Find("CheckBox_Automatycznie_KompresujZdjecia", True)(0), CheckBox).Checked = False
+            _Form.CheckBox_Automatycznie_KompresujZdjecia.Checked = False
             Importuj(_Form, "KMN_")
             Assert.Equal(13103, Zdjecie("KMN_103"))
         Finally
@@ -118,15 +118,15 @@ Public Class Testy
         Try
             Dim _Form = Nowy_Form1()
             Assert.Equal(689, _Form.Width)
-            CType(_Form.Controls.Find("CheckBox_Automatycznie_KompresujZdjecia", True)(0), CheckBox).Checked = True
-            CType(_Form.Controls.Find("NumericUpDown_WielkoscwBajtach", True)(0), NumericUpDown).Value = 123456
-            CType(_Form.Controls.Find("NumericUpDown_Postep_Kompresji", True)(0), NumericUpDown).Value = 7
+            _Form.CheckBox_Automatycznie_KompresujZdjecia.Checked = True
+            _Form.NumericUpDown_WielkoscwBajtach.Value = 123456
+            _Form.NumericUpDown_Postep_Kompresji.Value = 7
             _Form.Close()
             Assert.Equal("TAK", JK_Rejestry.Rejestr_Odczytaj("Automatycznie zmniejszaj"))
             _Form = Nowy_Form1()
-            Assert.True(CType(_Form.Controls.Find("CheckBox_Automatycznie_KompresujZdjecia", True)(0), CheckBox).Checked)
-            Assert.Equal(123456D, CType(_Form.Controls.Find("NumericUpDown_WielkoscwBajtach", True)(0), NumericUpDown).Value)
-            Assert.Equal(7D, CType(_Form.Controls.Find("NumericUpDown_Postep_Kompresji", True)(0), NumericUpDown).Value)
+            Assert.True(_Form.CheckBox_Automatycznie_KompresujZdjecia.Checked)
+            Assert.Equal(123456D, _Form.NumericUpDown_WielkoscwBajtach.Value)
+            Assert.Equal(7D, _Form.NumericUpDown_Postep_Kompresji.Value)
             _Form.Close()
         Finally
             _Licencja_Wersja = ""

@@ -24,7 +24,7 @@ Module Wspolne
     End Function
 
     Public Sub Importuj(ByVal _Form As Form1, ByVal _Przedrostek As String)
-        _Form.Controls("TextBox2").Text = _Przedrostek
+        _Form.TextBox2.Text = _Przedrostek
         _Form.Button_Zapisz.PerformClick()
     End Sub
 
