@@ -236,8 +236,8 @@ Class Klient
         Dim c = Type.GetTypeCode(v.GetType())
         If c = TypeCode.DBNull Then Return 0
         If TypeOf v Is Byte() Then Return 3
-        If c >= 13 And c <= 15 Then Return 2
-        If c >= 5 And c <= 12 Then Return 1
+        If c >= TypeCode.Single And c <= TypeCode.Decimal Then Return 2
+        If c >= TypeCode.SByte And c <= TypeCode.UInt64 Then Return 1
         Return 4
     End Function
 
